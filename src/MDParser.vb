@@ -91,9 +91,9 @@ Public Module MDParser
                 ' Handle code blocks (```code```)
             ElseIf line.StartsWith("```") Then
                 currentList = Nothing ' End any current list
-                ' Only leading backticks are removed, so "```x = 1" yields "x = 1". The text
-                ' becomes a single styled Run with no inline parsing.
-                Dim codeText As String = line.TrimStart("`"c)
+                ' Backticks are removed from both ends, so "```x = 1```" and "```x = 1" yield
+                ' "x = 1". The text becomes a single styled Run with no inline parsing.
+                Dim codeText As String = line.Trim("`"c)
                 Dim codeRun As New Run(codeText) With {
                 .FontFamily = New System.Windows.Media.FontFamily("Consolas"),
                 .Background = System.Windows.Media.Brushes.Gainsboro,
