@@ -29,7 +29,7 @@ Class MainWindow
     Private MasterBuffer As New StringBuilder()
     ''' <summary>
     ''' Like MasterBuffer, it holds only the text after the last CR LF received for its role;
-    ''' Port_DataReceived is the only code that reads or changes either buffer.
+    ''' Port_DataReceived fills either buffer, and DisconnectPort empties it.
     ''' </summary>
     Private SlaveBuffer As New StringBuilder()
 
@@ -101,9 +101,10 @@ Class MainWindow
     ' === ЛОГИРОВАНИЕ ===
     Private Sub LogMessage(role As SerialPortWithRole.Roles, message As String, Optional isTx As Boolean = False)
         ' Выполнить в GUI-потоке (так как обновляем UI)
-        Application.Current.Dispatcher.Invoke(Sub()
-                                                  ' Dispatcher.Invoke is synchronous, so a calling
-                                                  ' serial thread waits until the text is appended.
+        Application.Current.Dispatcher.BeginInvoke(Sub()
+                                                  ' BeginInvoke only queues the append, so a serial
+                                                  ' thread never waits on a UI thread that is itself
+                                                  ' waiting in Close for that thread.
                                                   ' Entries read "<<< time text" for received data and
                                                   ' ">>> time text" for sent data, with the time in
                                                   ' the current culture's long time pattern. A role
@@ -175,6 +176,11 @@ Class MainWindow
             End If
             port.Dispose()
             port = Nothing
+            ' A partial line left from this session must not start the next session's first line.
+            SyncLock If(role = SerialPortWithRole.Roles.Master, MasterLock, SlaveLock)
+                Dim buffer As StringBuilder = If(role = SerialPortWithRole.Roles.Master, MasterBuffer, SlaveBuffer)
+                buffer.Clear()
+            End SyncLock
             SetGuiDisconnectedState(role)
         End If
     End Sub
@@ -215,8 +221,8 @@ Class MainWindow
     ''' <summary>
     ''' Returns True only when the port opened. Any exception from construction or Open is logged
     ''' with the role and returns False after resetting that role's GUI. Through ByRef, the new
-    ''' object is stored in the caller's field before Open, so after a failed open the field holds a
-    ''' closed port, which the IsOpen checks treat as disconnected. An already open port is reported
+    ''' object is stored in the caller's field before Open, so after a failed open DisconnectPort
+    ''' disposes it and clears the field. An already open port is reported
     ''' and left as it is.
     ''' </summary>
     Private Function ConnectPort(role As SerialPortWithRole.Roles, ByRef port As SerialPortWithRole, portName As String, baudRate As Integer) As Boolean
@@ -249,6 +255,7 @@ Class MainWindow
             Return True
 
         Catch ex As Exception
+            DisconnectPort(port)
             SetGuiDisconnectedState(role)
             LogMessage(role, $"Ошибка подключения {role}: {ex.Message}")
             Return False
@@ -283,8 +290,8 @@ Class MainWindow
             Dim data As String = port.ReadExisting()
             If String.IsNullOrEmpty(data) Then Exit Sub
 
-            ' LogMessage runs inside this lock and waits for the UI thread, so the lock stays held
-            ' until each line is on screen.
+            ' LogMessage runs inside this lock but only queues each line for the UI thread, so
+            ' lines reach the log in the order they were received.
             SyncLock bufferLock
                 buffer.Append(data)
                 Dim allData As String = buffer.ToString()
