@@ -268,7 +268,6 @@ Class MainWindow
     Private Sub Port_Disconnected(port As SerialPortWithRole, state As SerialPortWithRole.Disconnection)
         If state = SerialPortWithRole.Disconnection.Abnormal Then
             LogMessage(port.Role, $"{port.Role} был физически отключён!")
-        Else
         End If
         DisconnectPort(port)
     End Sub
