@@ -307,7 +307,7 @@ Class MainWindow
 
                     ' Логируем только не пустые строки
                     If Not String.IsNullOrWhiteSpace(line) Then
-                        LogMessage(port.Role, $"{line}")
+                        LogMessage(port.Role, line)
                     End If
 
                     ' Удаляем обработанную строку из буфера
@@ -342,7 +342,7 @@ Class MainWindow
             port.Write(fullCommand)
             ' Logging comes after Write, so only text written without an exception appears as
             ' sent.
-            LogMessage(role, $"{command.Trim()}", True) ' Логируем отправленную команду (TX)
+            LogMessage(role, command.Trim(), True) ' Логируем отправленную команду (TX)
         Catch ex As Exception
             LogMessage(role, $"Ошибка отправки: {ex.Message}")
         End Try
@@ -543,8 +543,7 @@ Class MainWindow
 
 
     Private Sub BtnSlavePswd_Click(sender As Object, e As RoutedEventArgs)
-        Dim passwd As String = txtSlavePswd.Text
-        SendCommand(SerialPortWithRole.Roles.Slave, SlavePort, $"AT+PSWD={passwd}")
+        SendCommand(SerialPortWithRole.Roles.Slave, SlavePort, $"AT+PSWD={txtSlavePswd.Text}")
     End Sub
 
 
