@@ -134,11 +134,11 @@ Public Module MDParser
     ' Enhanced function to handle inline elements (bold, italic, inline code, links)
     Private Sub AddInlineElements(ByVal para As Paragraph, ByVal text As String)
         ' Regular expressions for bold text (**text**), italic text (*text*), inline code (`code`), and links [text](url)
-        Dim boldPattern As String = "(\*\*[^*]+\*\*)|(`[^`]+`)|(\[[^\]]+\]\([^)]+\))|(\*[^*]+\*)"
+        Dim inlinePattern As String = "(\*\*[^*]+\*\*)|(`[^`]+`)|(\[[^\]]+\]\([^)]+\))|(\*[^*]+\*)"
         ' Matches are found left to right without overlap. "**b**" is claimed by the bold branch
         ' at its first star before the italic branch could match "*b*" one character later. For
         ' example, "a **b** c" yields Run "a ", Bold "b", Run " c".
-        Dim matches As MatchCollection = Regex.Matches(text, boldPattern)
+        Dim matches As MatchCollection = Regex.Matches(text, inlinePattern)
 
         Dim lastIndex As Integer = 0
 
